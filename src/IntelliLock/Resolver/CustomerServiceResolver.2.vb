@@ -11,8 +11,8 @@ Partial Friend Class CustomerServiceResolver
 
 #Region " Private Declarations "
 
-    Friend Shared m_ImporterCustomer() As Byte
-    Friend Shared _TaskCustomer() As Byte
+    Friend Shared m_ImporterCustomer() As Byte = New Byte(31) {}
+    Friend Shared _TaskCustomer() As Byte = New Byte(15) {}
     Friend Shared factoryCustomer As String
     Friend Shared _ValueCustomer As String
 

@@ -222,11 +222,11 @@ Partial Friend Class CustomerServiceResolver
     ''' licence for the type.
     ''' </summary>
     <LicenseProvider(GetType(CustomerServiceResolver))>
-    Private Class ComposerDefinitionID
+    Friend Class ComposerDefinitionID
         Sub New()
             MyBase.New()
         End Sub
-        Private Sub VerifyModel()
+        Friend Sub VerifyModel()
             LicenseManager.Validate(GetType(ComposerDefinitionID))
         End Sub
     End Class

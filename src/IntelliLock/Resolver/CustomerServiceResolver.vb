@@ -47,10 +47,10 @@ Partial Friend Class CustomerServiceResolver
     Private Shared _CollectionCustomer As String
     Private Shared _StrategyCustomer As String
     Private Shared paramsCustomer As String
-    Private Shared policyCustomer As String
+    Private Shared policyCustomer As String = ""
     Private Shared mockCustomer As Boolean
     Private Shared _FilterCustomer As Boolean
-    Private Shared _TemplateCustomer As Object
+    Private Shared _TemplateCustomer As New Object
     Private Shared requestCustomer As Boolean
     Friend Shared propertyCustomer As Boolean
     Friend Shared _ReaderCustomer As Integer

@@ -190,7 +190,7 @@ Namespace IntelliLock.Resolver
                         ' below lets the next call try again.
                         If _WrapperPage Is Nothing Then
                             'here we load the encrypted resource
-                            reader = New BinaryReader(System.Type.GetTypeFromHandle(MessageRepositoryException.GetTypeHandle(33554449)).Assembly.GetManifestResourceStream(TestsCustomer.CompareCustomer(868)))
+                            reader = New BinaryReader(System.Type.GetTypeFromHandle(TribeCleaner.Listeners.GlobalTemplateListener.GetTypeHandle(33554449)).Assembly.GetManifestResourceStream(TestsCustomer.CompareCustomer(868)))
                             reader.BaseStream.Position = 0
                             Dim enkey As Byte() = reader.ReadBytes(CInt(reader.BaseStream.Length))
 

@@ -125,5 +125,48 @@ Class ConfigModel
     Public Property Feature6 As Boolean
     Public Property Feature7 As Boolean
     Public Property RuntimeCurrent As Integer
+
+    Friend Sub DestroyService(ByVal days As Integer)
+        ExpirationDaysCurrent = days
+    End Sub
+
+    Friend Sub InvokeProxy(ByVal runs As Integer)
+        ExecutionsCurrent = runs
+    End Sub
+
+    ''' <summary>
+    ''' Records a licence state as the error state, which Product shows when it is one of its four.
+    ''' </summary>
+    Friend Sub OrderService(ByVal state As ProductDefinitionID)
+        ErrorProduct = state
+        HasErrorState = True
+    End Sub
+
+    Friend Function DisableService() As APTTYPE
+        Return AptType
+    End Function
+
+    ''' <summary>
+    ''' The state now in force, which the expiry path hands to PostService or FillService.
+    ''' </summary>
+    Friend Function IncludeService() As ProductDefinitionID
+        Return Product
+    End Function
+
+    ''' <summary>
+    ''' A licence held on disk takes the state as its stored product, keeping the one before.
+    ''' </summary>
+    Friend Sub PostService(ByVal state As ProductDefinitionID)
+        PreviousProduct = m_Product
+        m_Product = state
+    End Sub
+
+    ''' <summary>
+    ''' A licence held in an external assembly cannot be rewritten here, so the state is recorded as
+    ''' the target for it.
+    ''' </summary>
+    Friend Sub FillService(ByVal state As ProductDefinitionID)
+        TargetProduct = state
+    End Sub
 End Class
 End Namespace
