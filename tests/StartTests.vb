@@ -1,3 +1,4 @@
+Imports System.Windows.Forms
 Imports TribeCleaner.Pages
 
 Public Class StartTests
@@ -6,18 +7,17 @@ Public Class StartTests
         Stores.Reset()
         Dim page As AlgoPrototypePage = Nothing
         Dim ticking As Boolean
-        Dim user As New Threading.Thread(
+        Dim user As EventHandler =
             Sub()
-                WaitFor(Function() Windows.Forms.Application.OpenForms.OfType(Of AlgoPrototypePage)().Any(Function(form) form.Visible))
-                page = Windows.Forms.Application.OpenForms.OfType(Of AlgoPrototypePage)().First()
-                page.Invoke(Sub()
-                                ticking = page.Timer1.Enabled
-                                page.Button2.PerformClick()
-                            End Sub)
-            End Sub)
-        user.Start()
+                page = Application.OpenForms.OfType(Of AlgoPrototypePage)().FirstOrDefault()
+                If page IsNot Nothing AndAlso page.Visible Then
+                    RemoveHandler Application.Idle, user
+                    ticking = page.Timer1.Enabled
+                    page.Button2.PerformClick()
+                End If
+            End Sub
+        AddHandler Application.Idle, user
         TribeCleaner.Program.Main()
-        user.Join()
         Assert.True(Config.ExecutionsEnabled)
         Assert.True(ticking)
         Assert.False(page.Timer1.Enabled)

@@ -163,33 +163,21 @@ Partial Friend Class CustomerServiceResolver
     ''' "-" into 29 characters. With stored set, the key that AssetCustomer holds is given instead.
     ''' </summary>
     Friend Shared Function RegisterPage(ByVal cpu As Boolean, ByVal network As Boolean, ByVal machine As Boolean, ByVal drive As Boolean, ByVal system As Boolean, ByVal user As Boolean, ByVal stored As Boolean) As String
-        If stored Then
-            AssetCustomer(False)
-            Return paramsCustomer
-        End If
-        Return JoinPage(0, cpu, network, machine, drive, system, user)
+        Return JoinPage(0, stored, cpu, network, machine, drive, system, user)
     End Function
 
     ''' <summary>
     ''' The first fallback key that DeleteCustomer tries.
     ''' </summary>
     Friend Shared Function ComparePage(ByVal cpu As Boolean, ByVal network As Boolean, ByVal machine As Boolean, ByVal drive As Boolean, ByVal system As Boolean, ByVal user As Boolean, ByVal stored As Boolean) As String
-        If stored Then
-            AssetCustomer(False)
-            Return _StrategyCustomer
-        End If
-        Return JoinPage(1, cpu, network, machine, drive, system, user)
+        Return JoinPage(1, stored, cpu, network, machine, drive, system, user)
     End Function
 
     ''' <summary>
     ''' The second fallback key that DeleteCustomer tries.
     ''' </summary>
     Friend Shared Function SearchPage(ByVal cpu As Boolean, ByVal network As Boolean, ByVal machine As Boolean, ByVal drive As Boolean, ByVal system As Boolean, ByVal user As Boolean, ByVal stored As Boolean) As String
-        If stored Then
-            AssetCustomer(False)
-            Return _CollectionCustomer
-        End If
-        Return JoinPage(2, cpu, network, machine, drive, system, user)
+        Return JoinPage(2, stored, cpu, network, machine, drive, system, user)
     End Function
 
     ''' <summary>
@@ -216,8 +204,13 @@ Partial Friend Class CustomerServiceResolver
 
     ''' <summary>
     ''' Groups in key order: system, cpu, network, machine, drive, user, as DeleteCustomer reads them.
+    ''' With stored set, the key of that generation that AssetCustomer holds.
     ''' </summary>
-    Private Shared Function JoinPage(ByVal generation As Integer, ByVal cpu As Boolean, ByVal network As Boolean, ByVal machine As Boolean, ByVal drive As Boolean, ByVal system As Boolean, ByVal user As Boolean) As String
+    Private Shared Function JoinPage(ByVal generation As Integer, ByVal stored As Boolean, ByVal cpu As Boolean, ByVal network As Boolean, ByVal machine As Boolean, ByVal drive As Boolean, ByVal system As Boolean, ByVal user As Boolean) As String
+        If stored Then
+            AssetCustomer(False)
+            Return {paramsCustomer, _StrategyCustomer, _CollectionCustomer}(generation)
+        End If
         Return String.Join("-", GroupPage(generation, system, Environment.OSVersion.VersionString), GroupPage(generation, cpu, Environment.ProcessorCount.ToString()), GroupPage(generation, network, NetworkPage().FirstOrDefault()), GroupPage(generation, machine, Environment.MachineName), GroupPage(generation, drive, DrivePage().FirstOrDefault()), GroupPage(generation, user, Environment.UserName))
     End Function
 
