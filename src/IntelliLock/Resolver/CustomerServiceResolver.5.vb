@@ -1,7 +1,6 @@
 Imports System.ComponentModel
 Imports System.IO
 Imports System.Net
-Imports System.Security.Cryptography
 Imports System.ServiceModel
 Imports System.Text
 Imports IntelliLock.[Shared]
