@@ -125,8 +125,9 @@ Partial Friend Class CustomerServiceResolver
     End Function
 
     Friend Shared Function ViewPage(ByVal folder As String, ByVal name As String) As String
-        If File.Exists(Path.Combine(folder, name)) Then
-            Return File.ReadAllText(Path.Combine(folder, name))
+        Dim file As String = Path.Combine(folder, name)
+        If IO.File.Exists(file) Then
+            Return IO.File.ReadAllText(file)
         End If
         Return ""
     End Function
