@@ -105,6 +105,7 @@ Partial Friend Class CustomerServiceResolver
       m_ServerCustomer = _ConnectionCustomer
       m_ExpressionCustomer = m_AuthenticationCustomer
       mapperCustomer = _AttributeCustomer
+      itemCustomer = 1UI
     End Sub
 
     ''' <summary>
@@ -161,12 +162,12 @@ Partial Friend Class CustomerServiceResolver
       _CreatorCustomer = m_ServerCustomer
       m_ServerCustomer = m_ExpressionCustomer
       m_ExpressionCustomer = mapperCustomer
-      ' A negative range means the span does not fit an Integer. That path scales the whole 32-bit
-      ' word by 1/2^32 and multiplies by the span computed as Long.
-      Dim range As Integer = upperBound - lowerBound
-      If range < 0 Then
+      ' A range above Int32.MaxValue means the span does not fit an Integer. That path scales the
+      ' whole 32-bit word by 1/2^32 and multiplies by the span.
+      Dim range As Long = CLng(upperBound) - CLng(lowerBound)
+      If range > Integer.MaxValue Then
         mapperCustomer = mapperCustomer Xor (mapperCustomer >> 19) Xor (mixed Xor (mixed >> 8))
-        Return lowerBound + CInt(Math.Truncate(_WriterCustomer * mapperCustomer * (CLng(upperBound) - CLng(lowerBound))))
+        Return CInt(lowerBound + Math.Truncate(_WriterCustomer * mapperCustomer * range))
       End If
       mapperCustomer = mapperCustomer Xor (mapperCustomer >> 19) Xor (mixed Xor (mixed >> 8))
       Return lowerBound + CInt(Math.Truncate(_InitializerCustomer * CInt(mapperCustomer And &H7FFFFFFFUI) * range))
