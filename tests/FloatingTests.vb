@@ -1,6 +1,7 @@
 Imports System.Net
 Imports System.Net.Sockets
 Imports IntelliLock.Resolver
+Imports TribeCleaner.Dispatcher
 Imports TribeCleaner.Identifiers
 
 Public Class FloatingTests

@@ -1,6 +1,7 @@
 Imports IntelliLock.Resolver
 Imports IntelliLock.Shared
 Imports Microsoft.Win32
+Imports TribeCleaner.Dispatcher
 
 Public Class LicenceStoreTests
     <Fact>

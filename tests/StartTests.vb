@@ -1,4 +1,5 @@
 Imports System.Windows.Forms
+Imports TribeCleaner.Dispatcher
 Imports TribeCleaner.Pages
 
 Public Class StartTests

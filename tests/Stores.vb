@@ -1,8 +1,8 @@
 Imports IntelliLock.Resolver
 Imports IntelliLock.Shared
 Imports Microsoft.Win32
+Imports TribeCleaner.Dispatcher
 Imports TribeCleaner.Identifiers
-Imports TribeCleaner.Serialization
 Imports TribeCleaner.Wrappers
 
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
@@ -12,12 +12,6 @@ Imports TribeCleaner.Wrappers
 ''' them, put the state back and give settings that show no message box.
 ''' </summary>
 Friend Module Stores
-    Friend ReadOnly Property Config As ConfigModel
-        Get
-            Return VisitorAdapterSerializer.LogoutProxy
-        End Get
-    End Property
-
     Friend Function Reset() As CustomerServiceResolver.ComparatorPrototypePage
         SyncLock CustomerServiceResolver.managerCustomer
             Registry.CurrentUser.DeleteSubKeyTree(HelperCustomer._ClientCustomer.TrimEnd("\"c), False)
