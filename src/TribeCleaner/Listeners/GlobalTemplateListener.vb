@@ -1,22 +1,22 @@
 Namespace TribeCleaner.Listeners
 Class GlobalTemplateListener
-    Friend Shared _InfoVisitor As ModuleHandle
+    Friend Shared _ModuleHandle As ModuleHandle
 
     Shared Sub New()
         ' Tokens given to the methods below resolve only against this first module of the
         ' assembly.
-        _InfoVisitor = GetType(GlobalTemplateListener).Assembly.GetModules()(0).ModuleHandle
+        _ModuleHandle = GetType(GlobalTemplateListener).Assembly.GetModules()(0).ModuleHandle
     End Sub
 
     ''' <summary>
     ''' A token not valid in that module throws instead of returning a handle.
     ''' </summary>
     Friend Shared Function GetTypeHandle(token As Integer) As RuntimeTypeHandle
-        Return _InfoVisitor.GetRuntimeTypeHandleFromMetadataToken(token)
+        Return _ModuleHandle.GetRuntimeTypeHandleFromMetadataToken(token)
     End Function
 
     Friend Shared Function GetFieldHandle(token As Integer) As RuntimeFieldHandle
-        Return _InfoVisitor.GetRuntimeFieldHandleFromMetadataToken(token)
+        Return _ModuleHandle.GetRuntimeFieldHandleFromMetadataToken(token)
     End Function
 
     Friend Shared Function EnableListener() As Boolean
