@@ -1,6 +1,5 @@
 Imports System.IO
 Imports System.Security.Cryptography
-Imports IntelliLock.Exceptions
 Imports IntelliLock.Shared
 
 Namespace IntelliLock.Resolver
