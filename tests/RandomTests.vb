@@ -4,13 +4,13 @@ Public Class RandomTests
     <Fact>
     Public Sub SeededGeneratorDrawsBitsAndSpansWiderThanAnInteger()
         Dim generator As New CustomerServiceResolver()
-        generator.InterruptCustomer(7)
-        Dim bits As Boolean() = Enumerable.Range(0, 64).Select(Function(index) generator.ReflectCustomer()).ToArray()
+        generator.Reseed(7)
+        Dim bits As Boolean() = Enumerable.Range(0, 64).Select(Function(index) generator.NextBool()).ToArray()
         Assert.Contains(True, bits)
         Assert.Contains(False, bits)
-        generator.InterruptCustomer(7)
-        Assert.Equal(bits, Enumerable.Range(0, 64).Select(Function(index) generator.ReflectCustomer()).ToArray())
-        For Each value As Integer In Enumerable.Range(0, 100).Select(Function(index) generator.VisitCustomer(-2000000000, 2000000000))
+        generator.Reseed(7)
+        Assert.Equal(bits, Enumerable.Range(0, 64).Select(Function(index) generator.NextBool()).ToArray())
+        For Each value As Integer In Enumerable.Range(0, 100).Select(Function(index) generator.NextInRange(-2000000000, 2000000000))
             Assert.InRange(value, -2000000000, 2000000000)
         Next
     End Sub

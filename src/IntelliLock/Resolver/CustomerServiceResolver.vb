@@ -24,24 +24,24 @@ Partial Friend Class CustomerServiceResolver
     ''' Equals 1/2^31, so a 31-bit value times this lies in [0, 1). Example: 1073741824 * this =
     ''' 0.5.
     ''' </summary>
-    Private Const _InitializerCustomer As Double = 4.656612873077393E-10
+    Private Const InverseOf2Pow31 As Double = 4.656612873077393E-10
     ''' <summary>
     ''' Equals 1/2^32, which scales a full 32-bit word into [0, 1).
     ''' </summary>
-    Private Const _WriterCustomer As Double = 2.3283064365386963E-10
+    Private Const InverseOf2Pow32 As Double = 2.3283064365386963E-10
     ''' <summary>
-    ''' InterruptCustomer resets the second, third and fourth state words to these three fixed
+    ''' Reseed resets the second, third and fourth state words to these three fixed
     ''' values, so equal seeds always give equal sequences.
     ''' </summary>
-    Private Const _ConnectionCustomer As UInteger = 842502087UI
-    Private Const m_AuthenticationCustomer As UInteger = 3579807591UI
-    Private Const _AttributeCustomer As UInteger = 273326509UI
-    Private Const facadeCustomer As UInteger = 2147483648UI
-    Private _CreatorCustomer As UInteger
-    Private m_ServerCustomer As UInteger
-    Private m_ExpressionCustomer As UInteger
-    Private mapperCustomer As UInteger
-    Private rulesCustomer As UInteger
+    Private Const SeedStateY As UInteger = 842502087UI
+    Private Const SeedStateZ As UInteger = 3579807591UI
+    Private Const SeedStateW As UInteger = 273326509UI
+    Private Const TopBit As UInteger = 2147483648UI
+    Private m_StateX As UInteger
+    Private m_StateY As UInteger
+    Private m_StateZ As UInteger
+    Private m_StateW As UInteger
+    Private m_BitWord As UInteger
     Private Shared m_AccountCustomer As DateTime
     Private Shared _IdentifierCustomer As Boolean
     Private Shared _CollectionCustomer As String
@@ -57,7 +57,7 @@ Partial Friend Class CustomerServiceResolver
     Private Shared interceptorCustomer As String
     Private Shared _MethodCustomer As String
     Private Shared m_ResolverCustomer As String
-    Private itemCustomer As UInt32
+    Private m_BitMask As UInt32
 
     Friend Overloads Shared Function PrintCustomer(ByVal expressionCustomer As String) As String
       If expressionCustomer Is Nothing OrElse expressionCustomer.Length = 0 Then
@@ -100,27 +100,27 @@ Partial Friend Class CustomerServiceResolver
     ''' Reinterprets the seed's bits as unsigned rather than range-converting it, so -1 becomes
     ''' 4294967295 and no seed throws.
     ''' </summary>
-    Friend Sub InterruptCustomer(ByVal seed As Integer)
-      _CreatorCustomer = CUInt(CLng(seed) And &HFFFFFFFFL)
-      m_ServerCustomer = _ConnectionCustomer
-      m_ExpressionCustomer = m_AuthenticationCustomer
-      mapperCustomer = _AttributeCustomer
-      itemCustomer = 1UI
+    Friend Sub Reseed(ByVal seed As Integer)
+      m_StateX = CUInt(CLng(seed) And &HFFFFFFFFL)
+      m_StateY = SeedStateY
+      m_StateZ = SeedStateZ
+      m_StateW = SeedStateW
+      m_BitMask = 1UI
     End Sub
 
     ''' <summary>
     ''' Masks to 31 bits and draws again on Int32.MaxValue, so the result lies in [0, 2147483646].
     ''' Each retry advances the state one more step.
     ''' </summary>
-    Friend Function CallCustomer() As Integer
-      Dim mixed As UInteger = _CreatorCustomer Xor (_CreatorCustomer << 11)
-      _CreatorCustomer = m_ServerCustomer
-      m_ServerCustomer = m_ExpressionCustomer
-      m_ExpressionCustomer = mapperCustomer
-      mapperCustomer = mapperCustomer Xor (mapperCustomer >> 19) Xor (mixed Xor (mixed >> 8))
-      Dim result As UInteger = mapperCustomer And 2147483647UI
+    Friend Function NextInt() As Integer
+      Dim mixed As UInteger = m_StateX Xor (m_StateX << 11)
+      m_StateX = m_StateY
+      m_StateY = m_StateZ
+      m_StateZ = m_StateW
+      m_StateW = m_StateW Xor (m_StateW >> 19) Xor (mixed Xor (mixed >> 8))
+      Dim result As UInteger = m_StateW And 2147483647UI
       If result = 2147483647UI Then
-        Return CallCustomer()
+        Return NextInt()
       End If
       Return CInt(result)
     End Function
@@ -130,70 +130,70 @@ Partial Friend Class CustomerServiceResolver
     ''' give Truncate(0.5 * 10) = 5. Zero always gives 0; a negative bound throws before the state
     ''' moves.
     ''' </summary>
-    Friend Function InitCustomer(ByVal upperBound As Integer) As Integer
+    Friend Function NextBelow(ByVal upperBound As Integer) As Integer
       If upperBound < 0 Then
         Throw New Exception(TestsCustomer.CompareCustomer(372) & upperBound.ToString() & TestsCustomer.CompareCustomer(376))
       End If
-      Dim mixed As UInteger = _CreatorCustomer Xor (_CreatorCustomer << 11)
-      _CreatorCustomer = m_ServerCustomer
-      m_ServerCustomer = m_ExpressionCustomer
-      m_ExpressionCustomer = mapperCustomer
-      mapperCustomer = mapperCustomer Xor (mapperCustomer >> 19) Xor (mixed Xor (mixed >> 8))
-      Return CInt(Math.Truncate(_InitializerCustomer * CInt(mapperCustomer And &H7FFFFFFFUI) * upperBound))
+      Dim mixed As UInteger = m_StateX Xor (m_StateX << 11)
+      m_StateX = m_StateY
+      m_StateY = m_StateZ
+      m_StateZ = m_StateW
+      m_StateW = m_StateW Xor (m_StateW >> 19) Xor (mixed Xor (mixed >> 8))
+      Return CInt(Math.Truncate(InverseOf2Pow31 * CInt(m_StateW And &H7FFFFFFFUI) * upperBound))
     End Function
 
     ''' <summary>
-    ''' ListCustomer normally stays below upperBound. Any result outside [lowerBound, upperBound] is
+    ''' DrawInRange normally stays below upperBound. Any result outside [lowerBound, upperBound] is
     ''' replaced by upperBound rather than rejected.
     ''' </summary>
-    Friend Function VisitCustomer(ByVal lowerBound As Integer, ByVal upperBound As Integer) As Integer
-      Dim result As Integer = ListCustomer(lowerBound, upperBound)
+    Friend Function NextInRange(ByVal lowerBound As Integer, ByVal upperBound As Integer) As Integer
+      Dim result As Integer = DrawInRange(lowerBound, upperBound)
       If result < lowerBound OrElse result > upperBound Then
         Return upperBound
       End If
       Return result
     End Function
 
-    Private Function ListCustomer(ByVal lowerBound As Integer, ByVal upperBound As Integer) As Integer
+    Private Function DrawInRange(ByVal lowerBound As Integer, ByVal upperBound As Integer) As Integer
       If lowerBound > upperBound Then
         Throw New Exception(TestsCustomer.CompareCustomer(380))
       End If
-      Dim mixed As UInteger = _CreatorCustomer Xor (_CreatorCustomer << 11)
-      _CreatorCustomer = m_ServerCustomer
-      m_ServerCustomer = m_ExpressionCustomer
-      m_ExpressionCustomer = mapperCustomer
+      Dim mixed As UInteger = m_StateX Xor (m_StateX << 11)
+      m_StateX = m_StateY
+      m_StateY = m_StateZ
+      m_StateZ = m_StateW
       ' A range above Int32.MaxValue means the span does not fit an Integer. That path scales the
       ' whole 32-bit word by 1/2^32 and multiplies by the span.
       Dim range As Long = CLng(upperBound) - CLng(lowerBound)
       If range > Integer.MaxValue Then
-        mapperCustomer = mapperCustomer Xor (mapperCustomer >> 19) Xor (mixed Xor (mixed >> 8))
-        Return CInt(lowerBound + Math.Truncate(_WriterCustomer * mapperCustomer * range))
+        m_StateW = m_StateW Xor (m_StateW >> 19) Xor (mixed Xor (mixed >> 8))
+        Return CInt(lowerBound + Math.Truncate(InverseOf2Pow32 * m_StateW * range))
       End If
-      mapperCustomer = mapperCustomer Xor (mapperCustomer >> 19) Xor (mixed Xor (mixed >> 8))
-      Return lowerBound + CInt(Math.Truncate(_InitializerCustomer * CInt(mapperCustomer And &H7FFFFFFFUI) * range))
+      m_StateW = m_StateW Xor (m_StateW >> 19) Xor (mixed Xor (mixed >> 8))
+      Return lowerBound + CInt(Math.Truncate(InverseOf2Pow31 * CInt(m_StateW And &H7FFFFFFFUI) * range))
     End Function
 
     ''' <summary>
     ''' Result lies in [0, 1); it never reaches 1 because the draw is masked to 31 bits.
     ''' </summary>
-    Friend Function DestroyCustomer() As Double
-      Dim mixed As UInteger = _CreatorCustomer Xor (_CreatorCustomer << 11)
-      _CreatorCustomer = m_ServerCustomer
-      m_ServerCustomer = m_ExpressionCustomer
-      m_ExpressionCustomer = mapperCustomer
-      mapperCustomer = mapperCustomer Xor (mapperCustomer >> 19) Xor (mixed Xor (mixed >> 8))
-      Return _InitializerCustomer * CInt(mapperCustomer And &H7FFFFFFFUI)
+    Friend Function NextDouble() As Double
+      Dim mixed As UInteger = m_StateX Xor (m_StateX << 11)
+      m_StateX = m_StateY
+      m_StateY = m_StateZ
+      m_StateZ = m_StateW
+      m_StateW = m_StateW Xor (m_StateW >> 19) Xor (mixed Xor (mixed >> 8))
+      Return InverseOf2Pow31 * CInt(m_StateW And &H7FFFFFFFUI)
     End Function
 
     ''' <summary>
     ''' Works on local copies and stores them back at the end. The state advances once per four
     ''' bytes, written low byte first.
     ''' </summary>
-    Friend Sub GetCustomer(ByVal buffer As Byte())
-      Dim stateX As UInteger = _CreatorCustomer
-      Dim stateY As UInteger = m_ServerCustomer
-      Dim stateZ As UInteger = m_ExpressionCustomer
-      Dim stateW As UInteger = mapperCustomer
+    Friend Sub NextBytes(ByVal buffer As Byte())
+      Dim stateX As UInteger = m_StateX
+      Dim stateY As UInteger = m_StateY
+      Dim stateZ As UInteger = m_StateZ
+      Dim stateW As UInteger = m_StateW
       Dim index As Integer = 0
       Dim mixed As UInteger
       ' The main loop runs only while four bytes still fit. Example: length 10 fills bytes 0-7 in
@@ -235,34 +235,34 @@ Partial Friend Class CustomerServiceResolver
           End If
         End If
       End If
-      _CreatorCustomer = stateX
-      m_ServerCustomer = stateY
-      m_ExpressionCustomer = stateZ
-      mapperCustomer = stateW
+      m_StateX = stateX
+      m_StateY = stateY
+      m_StateZ = stateZ
+      m_StateW = stateW
     End Sub
 
     ''' <summary>
     ''' Full 32-bit result, unlike the masked variants.
     ''' </summary>
-    Friend Function SelectCustomer() As UInteger
-      Dim mixed As UInteger = _CreatorCustomer Xor (_CreatorCustomer << 11)
-      _CreatorCustomer = m_ServerCustomer
-      m_ServerCustomer = m_ExpressionCustomer
-      m_ExpressionCustomer = mapperCustomer
-      mapperCustomer = mapperCustomer Xor (mapperCustomer >> 19) Xor (mixed Xor (mixed >> 8))
-      Return mapperCustomer
+    Friend Function NextUInt() As UInteger
+      Dim mixed As UInteger = m_StateX Xor (m_StateX << 11)
+      m_StateX = m_StateY
+      m_StateY = m_StateZ
+      m_StateZ = m_StateW
+      m_StateW = m_StateW Xor (m_StateW >> 19) Xor (mixed Xor (mixed >> 8))
+      Return m_StateW
     End Function
 
     ''' <summary>
-    ''' Unlike CallCustomer, this can return Int32.MaxValue.
+    ''' Unlike NextInt, this can return Int32.MaxValue.
     ''' </summary>
-    Friend Function SetupCustomer() As Integer
-      Dim mixed As UInteger = _CreatorCustomer Xor (_CreatorCustomer << 11)
-      _CreatorCustomer = m_ServerCustomer
-      m_ServerCustomer = m_ExpressionCustomer
-      m_ExpressionCustomer = mapperCustomer
-      mapperCustomer = mapperCustomer Xor (mapperCustomer >> 19) Xor (mixed Xor (mixed >> 8))
-      Return CInt(mapperCustomer And &H7FFFFFFFUI)
+    Friend Function NextMaskedInt() As Integer
+      Dim mixed As UInteger = m_StateX Xor (m_StateX << 11)
+      m_StateX = m_StateY
+      m_StateY = m_StateZ
+      m_StateZ = m_StateW
+      m_StateW = m_StateW Xor (m_StateW >> 19) Xor (mixed Xor (mixed >> 8))
+      Return CInt(m_StateW And &H7FFFFFFFUI)
     End Function
 
     ''' <summary>
@@ -270,19 +270,19 @@ Partial Friend Class CustomerServiceResolver
     ''' bit 0 was used last, so the next call draws a new word; each word serves 32 calls. True
     ''' means the tested bit is clear.
     ''' </summary>
-    Friend Function ReflectCustomer() As Boolean
-      If itemCustomer = 1UI Then
-        Dim mixed As UInteger = _CreatorCustomer Xor (_CreatorCustomer << 11)
-        _CreatorCustomer = m_ServerCustomer
-        m_ServerCustomer = m_ExpressionCustomer
-        m_ExpressionCustomer = mapperCustomer
-        mapperCustomer = mapperCustomer Xor (mapperCustomer >> 19) Xor (mixed Xor (mixed >> 8))
-        rulesCustomer = mapperCustomer
-        itemCustomer = facadeCustomer
-        Return (rulesCustomer And itemCustomer) = 0UI
+    Friend Function NextBool() As Boolean
+      If m_BitMask = 1UI Then
+        Dim mixed As UInteger = m_StateX Xor (m_StateX << 11)
+        m_StateX = m_StateY
+        m_StateY = m_StateZ
+        m_StateZ = m_StateW
+        m_StateW = m_StateW Xor (m_StateW >> 19) Xor (mixed Xor (mixed >> 8))
+        m_BitWord = m_StateW
+        m_BitMask = TopBit
+        Return (m_BitWord And m_BitMask) = 0UI
       End If
-      itemCustomer = itemCustomer >> 1
-      Return (rulesCustomer And itemCustomer) = 0UI
+      m_BitMask = m_BitMask >> 1
+      Return (m_BitWord And m_BitMask) = 0UI
     End Function
 
     Private Shared Sub StopCustomer(ByVal sender As Object, ByVal e As System.Timers.ElapsedEventArgs)
